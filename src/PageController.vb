@@ -418,6 +418,31 @@ Module PageController
     Private c_pausedat As Single = 0
 
     ''' <summary>
+    ''' Content types (see <seealso cref="Content.type"/>)
+    ''' </summary>
+    Public Enum ContentType
+        Image = 0
+        Video = 1
+        News = 2
+    End Enum
+
+    ''' <summary>
+    ''' Advertisement timing
+    ''' </summary>
+    Public Class Scheduler
+        ''' <summary>
+        ''' Gets how long a picture stays: its own display time, or switchTime when that is not set, never less than switchInterval
+        ''' </summary>
+        ''' <param name="displayTime">Content display time (in seconds)</param>
+        ''' <param name="switchTime">Default display time (in seconds)</param>
+        ''' <param name="switchInterval">Shortest display time (in seconds)</param>
+        Public Shared Function calcSwitchTime(displayTime As Integer, switchTime As Integer, switchInterval As Integer) As TimeSpan
+            If displayTime <= 0 Then displayTime = switchTime
+            Return TimeSpan.FromSeconds(Math.Max(displayTime, switchInterval))
+        End Function
+    End Class
+
+    ''' <summary>
     ''' Contains information about content
     ''' </summary>
     Public Class Content

@@ -65,16 +65,16 @@ Public NotInheritable Class pageAdv
             Return
         End If
         If c_el.type = PageController.ContentType.Video Then
-            Dim f As IRandomAccessStream = Await c_el.GetData
+            Dim f As IRandomAccessStream = Await c_el.GetContent
             ' start from last position
             videoAdv.Position = TimeSpan.FromMilliseconds(Math.Max(0, PageController.PausedAt))
             videoAdv.SetSource(f, "")
         Else
             ' DelayCreation defers decoding the image until it is needed.
-            imgAdv.Source = New BitmapImage(New Uri(Await c_el.getUri)) With {.CreateOptions = BitmapCreateOptions.DelayCreation}
+            imgAdv.Source = New BitmapImage(New Uri(Await c_el.GetPath)) With {.CreateOptions = BitmapCreateOptions.DelayCreation}
 
             ' show image for calculated time (expire on switch)
-            timer.Interval = PageController.Scheduler.calcSwitchTime(c_el.display_time, my.ConfigString.SwitchTime, my.ConfigString.SwitchInterval)
+            timer.Interval = PageController.Scheduler.calcSwitchTime(c_el.duration, my.ConfigString.SwitchTime, my.ConfigString.SwitchInterval)
             timer.Start()
         End If
     End Sub
