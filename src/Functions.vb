@@ -1,7 +1,7 @@
 Friend Module Functions
 
     Public Function Val(ByVal src As String) As Double
-        Return CDbl(src.Replace(".", ","))
+        Return Conversion.Val(src)
     End Function
 
     Public Function Bals(cnt As Double) As String

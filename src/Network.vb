@@ -10,6 +10,7 @@ Friend Module Network
         c_TCP = New HttpServer(8887)
         With c_TCP
             .Register("/set", AddressOf SetState)
+            .Register("/update", AddressOf SetUpdate)
         End With
     End Sub
 

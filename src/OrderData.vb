@@ -107,7 +107,7 @@ Public Class OrderData
             ClientPhone = .Item("order").GetAttribute("clphone")
             Card = .Item("order").GetAttribute("card")
             CardNumber = .Item("order").GetAttribute("cardnum")
-            CardBalance = .Item("order").GetAttribute("cardbalance").Replace(".", ",")
+            CardBalance = Val(.Item("order").GetAttribute("cardbalance"))
             Viber = .Item("order").GetAttribute("viber")
             ' Items are rebuilt from scratch, so repeated reloads do not duplicate lines.
             Items.Clear()

@@ -36,6 +36,7 @@ Public NotInheritable Class pageAdv
     End Sub
 
     Private Sub videoAdv_MediaEnded(sender As Object, e As RoutedEventArgs)
+        NextContent()
     End Sub
 
     Protected Overrides Async Sub OnNavigatedTo(e As Navigation.NavigationEventArgs)

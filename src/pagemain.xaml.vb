@@ -15,6 +15,7 @@ Public NotInheritable Class pageMain
 
     Protected Overrides Async Sub OnNavigatedTo(e As Navigation.NavigationEventArgs)
         AddHandler PageController.ContentDownloading, Sub(c As Integer, tot As Integer)
+                                                          lblStatus.Text = String.Format("Загрузка контента {0} из {1}", c, tot)
                                                       End Sub
         Dim retries As Integer
         ' init config when needed
