@@ -101,7 +101,8 @@ Namespace Windows.UI.Xaml
     End Class
 
     ''' <summary>
-    ''' The renderer: after each change, prints the page's class name and what its visible elements show.
+    ''' The renderer: after each change, prints the page's class name and what its visible elements show, then an
+    ''' empty line.
     ''' </summary>
     Friend Module Screen
         Private c_pending As Boolean
@@ -119,7 +120,7 @@ Namespace Windows.UI.Xaml
             Window.Current.Content?.Render(text)
             If text.ToString = c_last Then Return
             c_last = text.ToString
-            Console.Write(vbLf & c_last)
+            Console.Write(c_last & vbLf)
         End Sub
     End Module
 
