@@ -71,7 +71,11 @@ Public NotInheritable Class Display
     ''' Waits for the next window that the program prints with a line starting with each of the given ones.
     ''' </summary>
     Public Function WaitFor(ParamArray lines As String()) As String
-        Dim deadline = Date.Now.AddSeconds(90)
+        Return WaitFor(90, lines)
+    End Function
+
+    Public Function WaitFor(seconds As Integer, ParamArray lines As String()) As String
+        Dim deadline = Date.Now.AddSeconds(seconds)
         Do
             SyncLock c_screen
                 Dim frames = c_screen.ToString.Split(vbLf & vbLf)

@@ -99,7 +99,7 @@ Public Class JobTests
                              "act=image&url=http%3A%2F%2Fa.example%2Fb.jpg|[pageCatalogPicture]", "|[pageAdv]",
                              "id=5678|[pageOrder]", "id=0|[pageAdv]"}
                 display.Send("/set?" & act.Split("|")(0))
-                display.WaitFor(act.Split("|")(1))
+                display.WaitFor(10, act.Split("|")(1))
             Next
         End Using
     End Sub
