@@ -59,7 +59,7 @@ Friend Module Network
 
 
     Public Function UrlEncode(ByVal src As String) As String
-        Dim result As String = Uri.EscapeUriString(src)
+        Dim result As String = Uri.EscapeDataString(src)
         Return result
     End Function
 

@@ -18,6 +18,7 @@ Public NotInheritable Class pageAdv
     Private timer As New DispatcherTimer
     Protected Overrides Sub OnNavigatingFrom(e As Navigation.NavigatingCancelEventArgs)
         RemoveHandler PageController.NeedSwitch, AddressOf SwitchTo
+        timer.Stop()
     End Sub
     ''' <summary>
     ''' Change to next content 
@@ -67,12 +68,12 @@ Public NotInheritable Class pageAdv
         End If
         If c_el.type = PageController.ContentType.Video Then
             Dim f As IRandomAccessStream = Await c_el.GetContent
-            ' start from last position
-            videoAdv.Position = TimeSpan.FromMilliseconds(Math.Max(0, PageController.PausedAt))
             videoAdv.SetSource(f, "")
+            ' start from last position (the source resets it, so it is set after)
+            videoAdv.Position = TimeSpan.FromMilliseconds(Math.Max(0, PageController.PausedAt))
         Else
-            ' DelayCreation defers decoding the image until it is needed.
-            imgAdv.Source = New BitmapImage(New Uri(Await c_el.GetPath)) With {.CreateOptions = BitmapCreateOptions.DelayCreation}
+            ' None: the image is decoded and cached as the platform does by default.
+            imgAdv.Source = New BitmapImage(New Uri(Await c_el.GetPath)) With {.CreateOptions = BitmapCreateOptions.None}
 
             ' show image for calculated time (expire on switch)
             timer.Interval = PageController.Scheduler.calcSwitchTime(c_el.duration, my.ConfigString.SwitchTime, my.ConfigString.SwitchInterval)

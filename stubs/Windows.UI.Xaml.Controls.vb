@@ -235,7 +235,7 @@ End Namespace
 Namespace Windows.UI.Xaml.Media.Imaging
 
     Public Enum BitmapCreateOptions
-        DelayCreation = 2
+        None = 0
     End Enum
 
     Public Class BitmapImage
