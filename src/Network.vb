@@ -92,7 +92,11 @@ Friend Module Network
 
         myRequest = Net.WebRequest.CreateHttp("http://corp.velledor.pro/services/pos-monitor/?cmd=" & command & "&nocache=" & DateTime.Now.Ticks)
 
-        myResponse = Await myRequest.GetResponseAsync
+        Try
+            myResponse = Await myRequest.GetResponseAsync
+        Catch ex As Net.WebException
+            Return Nothing
+        End Try
         If myResponse.StatusCode = 200 Then
             stream = myResponse.GetResponseStream()
             sr = New IO.StreamReader(stream, System.Text.Encoding.UTF8)

@@ -294,6 +294,7 @@ Module PageController
         ' it without a new query.
         c_mac = mac
         Dim data = Await Network.RequestData("getConfig&name=" + Network.UrlEncode(c_name) + "&mac=" + Network.UrlEncode(mac))
+        If data Is Nothing Then Return False
         Dim ads As New List(Of Content)
         Dim changed As Boolean = False
         ' An empty response leaves ads empty, so the cleanup below deletes every content file and
@@ -339,8 +340,14 @@ Module PageController
             Dim downloader As New BackgroundDownloader
             Dim URItoDownload As String = "http://content.example/services/pos-monitor/content/" + item.id + "." + item.ext
             Dim downl As DownloadOperation = downloader.CreateDownload(New Uri(URItoDownload), sfil)
-            ' Each download is awaited before the next starts, so files arrive one at a time.
-            Await downl.StartAsync
+            ' Each download is awaited before the next starts, so files arrive one at a time. A failed
+            ' download deletes its file, so the next load downloads it again.
+            Try
+                Await downl.StartAsync
+            Catch ex As Exception
+                File.Delete(sfil.Path)
+                Throw
+            End Try
             result += 1
         Next
         ' удаляем старые контенты
@@ -379,10 +386,14 @@ Module PageController
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     Private Async Sub c_contentrefreshtimer_Tick(sender As Object, e As Object) Handles c_contentrefreshtimer.Tick
-        ' The timer is stopped during a reload, and LoadConfiguration starts it again at the end,
-        ' so reloads never overlap and each runs five minutes after the previous one finished.
+        ' The timer is stopped during a reload and started again when it ends, whether or not it
+        ' succeeded, so reloads never overlap and each runs five minutes after the previous one finished.
         c_contentrefreshtimer.Stop()
-        Await LoadConfiguration()
+        Try
+            Await LoadConfiguration()
+        Catch ex As Exception
+        End Try
+        c_contentrefreshtimer.Start()
     End Sub
     ''' <summary>
     ''' Contents downloading timer

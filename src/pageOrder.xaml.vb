@@ -43,8 +43,8 @@ Public NotInheritable Class pageOrder
             Async Sub()
                 ' Текущий заказ
                 If PageController.DestinationPage Is GetType(pageOrder) Then
-                    ' Только тот же заказ
-                    If CDbl(PageController.GetData("id", "0")) = c_order.ID Then
+                    ' Только тот же заказ (без заказа - переходим)
+                    If CDbl(PageController.GetData("id", "0")) = c_order?.ID Then
                         ' Перезагрузка
                         Await c_order.Reload
                         ' Обновляем интерфейс

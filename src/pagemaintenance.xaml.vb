@@ -24,25 +24,29 @@ Public NotInheritable Class pageMaintenance
         c_timer.Start()
     End Sub
     Protected Overrides Sub OnNavigatingFrom(e As Navigation.NavigatingCancelEventArgs)
-        ' Unsubscribe so a page that has been left cannot navigate the frame on later switches.
+        ' Unsubscribe and stop the reload so a page that has been left cannot navigate the frame.
         RemoveHandler PageController.NeedSwitch, AddressOf DoSwitch
+        c_timer.Stop()
     End Sub
     Private Sub DoSwitch()
         ' Navigation is marshalled onto the UI dispatcher so it works whichever thread raises
         ' NeedSwitch.
         Dispatcher.RunAsync(CoreDispatcherPriority.Normal, Sub()
                                                                ' Navigating to itself would rebuild this page, so a
-                                                               ' switch to the maintenance page is ignored.
-                                                               If PageController.DestinationPage IsNot GetType(pageMaintenance) Then
+                                                               ' switch to the maintenance page, or to none yet, is ignored.
+                                                               If PageController.DestinationPage IsNot Nothing AndAlso PageController.DestinationPage IsNot GetType(pageMaintenance) Then
                                                                    Frame.Navigate(PageController.DestinationPage)
                                                                End If
                                                            End Sub)
     End Sub
     Private Async Sub c_timer_Tick(sender As Object, e As Object) Handles c_timer.Tick
         ' Stop the timer while reloading so a slow load cannot overlap the next tick. It starts
-        ' again only if there is still no content.
+        ' again only if there is still no content, also after a failed load.
         c_timer.Stop()
-        Await PageController.LoadConfiguration()
+        Try
+            Await PageController.LoadConfiguration()
+        Catch ex As Exception
+        End Try
 
         If PageController.HasContent Then
             Frame.Navigate(GetType(pageAdv))

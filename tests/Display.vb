@@ -24,7 +24,7 @@ Public NotInheritable Class Display
     ''' <summary>
     ''' Starts the back end with a copy of its data in <see cref="Data"/>, where a test may change it.
     ''' </summary>
-    Public Sub StartServer(Optional port As Integer = 8080, Optional monitor As String = Nothing)
+    Public Function StartServer(Optional port As Integer = 8080, Optional monitor As String = Nothing) As Process
         Directory.CreateDirectory(Path.Combine(Data, "content"))
         For Each file In Directory.GetFiles(Path.Combine(AppContext.BaseDirectory, "data"), "*", SearchOption.AllDirectories)
             IO.File.Copy(file, Path.Combine(Data, Path.GetRelativePath(Path.Combine(AppContext.BaseDirectory, "data"), file)))
@@ -33,7 +33,8 @@ Public NotInheritable Class Display
         Dim server = Start("server.dll", port & " " & Data, New Dictionary(Of String, String))
         server.StandardOutput.ReadLine()
         server.StandardOutput.BaseStream.CopyToAsync(Stream.Null)
-    End Sub
+        Return server
+    End Function
 
     Public Sub StartApp(Optional proxyPort As Integer = 8080, Optional noProxy As String = "", Optional culture As String = Nothing)
         Dim environment As New Dictionary(Of String, String) From {

@@ -10,6 +10,7 @@ Public Class JobTests
     Private Const Video = "3f2504e0-4f89-11d3-9a0c-0305e82c3301.mp4"
     Private Const Picture = "7c9e6679-7425-40de-944b-e07fc1f90ae7.jpg"
     Private Const NoItems = "<monitor><groups /></monitor>"
+    Private Const Missing = "<monitor><groups><item guid='missing' ext='jpg' duration='5' type='0' /></groups></monitor>"
 
     <Fact>
     Public Sub StartUpLoadsTheConfigurationDownloadsItsContentRemovesTheRestAndShowsAdverts()
@@ -24,6 +25,13 @@ Public Class JobTests
             display.WaitFor("[pageAdv]", "videoAdv: " & Path.Combine(contents, Video) & " Playing")
             Assert.Equal({Video, Picture}, Directory.GetFiles(contents).Select(AddressOf Path.GetFileName).Order)
             Assert.Equal("MP4", File.ReadAllText(Path.Combine(contents, Video)))
+        End Using
+        Using display As New Display
+            display.StartServer(monitor:="<monitor><groups><item guid='3f2504e0-4f89-11d3-9a0c-0305e82c3301' ext='mp4' duration='5' type='1' />" &
+                                         "<item guid='missing' ext='jpg' duration='5' type='0' /></groups></monitor>")
+            display.StartApp()
+            display.WaitFor("[pageMain]", "lblStatus: Загрузка контента 2 из 2")
+            display.WaitFor(10, "[pageMain]", "lblStatus: Загрузка контента 1 из 1")
         End Using
     End Sub
 
@@ -78,9 +86,23 @@ Public Class JobTests
             display.StartServer(monitor:=NoItems)
             display.StartApp()
             display.WaitFor("[pageMaintenance]", "lblStatus: " & Display.Host & " (11:22:33:44:55:66)")
+            display.Send("/set?act=none")
+            File.WriteAllText(Path.Combine(display.Data, "monitor.xml"), Missing)
+            display.WaitFor("[pageMaintenance]", "lblStatus: Загрузка контента 1 из 1")
             File.Copy(Path.Combine(AppContext.BaseDirectory, "data", "monitor.xml"), Path.Combine(display.Data, "monitor.xml"), True)
             display.WaitFor("[pageMaintenance]", "lblStatus: Загрузка контента 1 из 2")
             display.WaitFor("[pageAdv]")
+        End Using
+        Using display As New Display
+            display.StartServer(monitor:=NoItems)
+            display.StartApp()
+            display.WaitFor("[pageMaintenance]")
+            File.Copy(Path.Combine(AppContext.BaseDirectory, "data", "monitor.xml"), Path.Combine(display.Data, "monitor.xml"), True)
+            display.Send("/set?act=check&string=1")
+            display.WaitFor("[pageCheckString]")
+            Threading.Thread.Sleep(70000)
+            display.Send("/set?act=check&string=2")
+            Assert.Contains("lblPhoneNumber: 2", display.WaitFor("["))
         End Using
     End Sub
 
@@ -107,9 +129,11 @@ Public Class JobTests
     <Fact>
     Public Sub TheOrderPageShowsTheOrderAndReloadsTheSameIdInPlace()
         Using display As New Display
-            display.StartServer()
+            Dim server = display.StartServer()
             display.StartApp(culture:="ru_RU.UTF-8")
             display.WaitFor("[pageAdv]")
+            display.Send("/set?act=order")
+            display.WaitFor("[pageOrder]")
             display.Send("/set?act=order&id=1234")
             Dim frame = display.WaitFor("[pageOrder]", "lblOrder: 001-234 от 01.12.2026", "lblSum: 644,8")
             For Each line In {"lblCardID: (***) ***-45-67", "lblCardBalance: 150,5 баллов",
@@ -126,6 +150,11 @@ Public Class JobTests
             Assert.Contains("lblOrder: 001-234 от 01.12.2026", frame)
             Assert.Contains("lblName: Сыр твёрдый", frame)
             Assert.Contains("lblSum: 241,20", frame)
+            server.Kill()
+            display.Send("/set?act=order&id=1234")
+            Threading.Thread.Sleep(2000)
+            display.Send("/set?act=check&string=1")
+            display.WaitFor("[pageCheckString]")
         End Using
     End Sub
 
