@@ -12,12 +12,17 @@ Public NotInheritable Class pageMaintenance
     ''' re-check every minute
     ''' </summary>
     Private WithEvents c_timer As New DispatcherTimer
+    ''' <summary>
+    ''' download progress shown in lblStatus, kept to be removed when the page is left
+    ''' </summary>
+    Private c_downloading As PageController.ContentDownloadingEventHandler
     Protected Overrides Sub OnNavigatedTo(e As Navigation.NavigationEventArgs)
         MyBase.OnNavigatedTo(e)
         AddHandler PageController.NeedSwitch, AddressOf DoSwitch
-        AddHandler PageController.ContentDownloading, Sub(c As Integer, tot As Integer)
-                                                          lblStatus.Text = String.Format("Загрузка контента {0} из {1}", c, tot)
-                                                      End Sub
+        c_downloading = Sub(c As Integer, tot As Integer)
+                            lblStatus.Text = String.Format("Загрузка контента {0} из {1}", c, tot)
+                        End Sub
+        AddHandler PageController.ContentDownloading, c_downloading
         ' show default content
         lblStatus.Text = PageController.Name + " (" + PageController.MAC + ")"
         c_timer.Interval = New TimeSpan(0, 1, 0)
@@ -26,6 +31,7 @@ Public NotInheritable Class pageMaintenance
     Protected Overrides Sub OnNavigatingFrom(e As Navigation.NavigatingCancelEventArgs)
         ' Unsubscribe and stop the reload so a page that has been left cannot navigate the frame.
         RemoveHandler PageController.NeedSwitch, AddressOf DoSwitch
+        RemoveHandler PageController.ContentDownloading, c_downloading
         c_timer.Stop()
     End Sub
     Private Sub DoSwitch()
