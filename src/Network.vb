@@ -15,7 +15,6 @@ Friend Module Network
     End Sub
 
     Private Sub SetState(ByVal req As HttpRequest, ByVal resp As HttpResponse)
-        Dim Result As String = ""
         Dim doc As Xml.XmlDocument
 
         PageController.DestinationData = req.Header.QueryParameters
@@ -59,8 +58,7 @@ Friend Module Network
 
 
     Public Function UrlEncode(ByVal src As String) As String
-        Dim result As String = Uri.EscapeDataString(src)
-        Return result
+        Return Uri.EscapeDataString(src)
     End Function
 
 
@@ -97,7 +95,7 @@ Friend Module Network
         Catch ex As Net.WebException
             Return Nothing
         End Try
-        If myResponse.StatusCode = 200 Then
+        If myResponse.StatusCode = Net.HttpStatusCode.OK Then
             stream = myResponse.GetResponseStream()
             sr = New IO.StreamReader(stream, System.Text.Encoding.UTF8)
             content = sr.ReadToEnd

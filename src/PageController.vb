@@ -509,8 +509,7 @@ Module PageController
             Dim fl = Await PageController.c_contentfolder.TryGetItemAsync(id + "." + ext)
             Dim f As StorageFile = CType(fl, StorageFile)
             ' The stream is opened read-only, and the caller owns it and must dispose it.
-            Dim file = Await f.OpenAsync(FileAccessMode.Read)
-            Return file
+            Return Await f.OpenAsync(FileAccessMode.Read)
         End Function
     End Class
 End Module

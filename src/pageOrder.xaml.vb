@@ -90,8 +90,7 @@ Public NotInheritable Class pageOrder
         Next
         ' Добавляем отсутсвующие
         For Each entry As OrderData.Entry In c_order.Items
-            Dim founded As Boolean = exist.Contains(entry.ID)
-            If founded = False Then
+            If Not exist.Contains(entry.ID) Then
                 Dim row As New rowOrderEntry()
                 With row : .SetEntry(entry)
                     If c_order.Items.Count >= 15 Then

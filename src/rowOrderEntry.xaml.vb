@@ -69,11 +69,11 @@ Public NotInheritable Class rowOrderEntry
             lblIndex.Text = .Index & "."
             lblName.Text = .Name
             ' "0.00" always shows two decimals in the current culture, so 2.5 shows as "2.50".
-            lblCount.Text = CDbl(.Count).ToString("0.00")
-            lblPrice.Text = CDbl(.Price).ToString("0.00")
+            lblCount.Text = .Count.ToString("0.00")
+            lblPrice.Text = .Price.ToString("0.00")
             ' The line total is computed before formatting and then rounded once, so price 1.25
             ' and count 3 give "3.75".
-            lblSum.Text = CDbl(.Price * .Count).ToString("0.00")
+            lblSum.Text = (.Price * .Count).ToString("0.00")
         End With
 
     End Sub
