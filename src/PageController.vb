@@ -329,11 +329,11 @@ Module PageController
         Next
         ' The counter is 1-based. For example, three missing files report (1,3), (2,3) and then
         ' (3,3). The percent argument is always 0 here.
-        Dim result As Integer = 1
+        Dim current As Integer = 1
         For Each item In content
-            RaiseEvent ContentDownloading(result, content.Count)
+            RaiseEvent ContentDownloading(current, content.Count)
             changed = True
-            RaiseEvent DownloadContent(result, content.Count, 0)
+            RaiseEvent DownloadContent(current, content.Count, 0)
             Dim sfil As StorageFile = Await c_contentfolder.CreateFileAsync(item.id + "." + item.ext)
 
             ' скачиваем файл
@@ -348,7 +348,7 @@ Module PageController
                 File.Delete(sfil.Path)
                 Throw
             End Try
-            result += 1
+            current += 1
         Next
         ' удаляем старые контенты
         For Each item In Await c_contentfolder.GetFilesAsync

@@ -13,7 +13,7 @@ Public NotInheritable Class pageAdv
     ''' </summary>
     Dim c_el As PageController.Content = Nothing
     ''' <summary>
-    ''' re-check every minute
+    ''' how long a picture stays; with no content, re-check every minute
     ''' </summary>
     Private timer As New DispatcherTimer
     Protected Overrides Sub OnNavigatingFrom(e As Navigation.NavigatingCancelEventArgs)
@@ -25,7 +25,7 @@ Public NotInheritable Class pageAdv
     ''' </summary>
     Private Sub NextContent()
         PageController.PausedAt = 0 ' set start position
-        PageController.switchContent()
+        PageController.SwitchContent()
         ' Another item means navigating to a fresh page instance. The same item means there is
         ' only one entry, so the video replays in place.
         If PageController.CurrentContent IsNot c_el Then
@@ -48,7 +48,7 @@ Public NotInheritable Class pageAdv
                                    ' Rotate only when no other page is requested. Otherwise the
                                    ' timer stays stopped and SwitchTo handles navigation.
                                    If PageController.DestinationPage Is GetType(pageAdv) Or PageController.DestinationPage Is Nothing Then
-                                       PageController.switchContent()
+                                       PageController.SwitchContent()
                                        If PageController.CurrentContent IsNot c_el Then
                                            Frame.Navigate(GetType(pageAdv))
                                        Else
@@ -76,7 +76,7 @@ Public NotInheritable Class pageAdv
             imgAdv.Source = New BitmapImage(New Uri(Await c_el.GetPath)) With {.CreateOptions = BitmapCreateOptions.None}
 
             ' show image for calculated time (expire on switch)
-            timer.Interval = PageController.Scheduler.calcSwitchTime(c_el.duration, my.ConfigString.SwitchTime, my.ConfigString.SwitchInterval)
+            timer.Interval = PageController.Scheduler.calcSwitchTime(c_el.duration, My.ConfigString.SwitchTime, My.ConfigString.SwitchInterval)
             timer.Start()
         End If
     End Sub
